@@ -1,0 +1,1 @@
+<%@ Application CodeBehind="Global.asax.vb" Inherits="openCgm_en.WebApiApplication" %>
