@@ -1,20 +1,27 @@
 #!/usr/bin/env bash
-# Builds the back end and starts it behind nginx (http://127.0.0.1:8080/).
-#   ./run.sh start    serves until stopped with Ctrl-C
+# Builds the back end and the stand-ins of stubs/ and starts them, the back end behind nginx
+# (http://127.0.0.1:8080/).
+#   ./run.sh start [entries.json]
+#                     serves until stopped with Ctrl-C; the MongoDB stand-in loads the entries
+#                     (an Extended JSON array) into the collection that src/Web.config names
 #   ./run.sh test     starts everything, runs the tests in tests/, stops what it started
 #                     and exits with the tests' result
 set -e
+entries=${2:+$(realpath "$2")}
 cd "$(dirname "$0")"
 root=$PWD
 run=$root/.run
 mkdir -p "$run/temp"
 dotnet build tests -nologo -v q
+dotnet build stubs -nologo -v q
 
 pids=()
 stop() { kill "${pids[@]}" 2>/dev/null || true; wait "${pids[@]}" 2>/dev/null || true; }
 trap stop EXIT
 trap 'exit 130' INT TERM
 
+dotnet stubs/bin/Debug/net10.0/StandIns.dll src/Web.config $entries > "$run/stubs.log" 2>&1 &
+pids+=($!)
 fastcgi-mono-server4 /applications=/:"$root/src" /socket=tcp:127.0.0.1:9000 > "$run/fastcgi.log" 2>&1 &
 pids+=($!)
 nginx -p "$run/" -c "$root/host/nginx.conf" &

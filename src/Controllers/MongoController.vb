@@ -233,12 +233,12 @@ Namespace Controllers
 
                     End If
                 Catch exp As Exception
-                        'A timeout occured after
+                        'A timeout occurred after
                         'Host 'x' not found
                         'Command find failed: not authorized on
                         'Parameter name
 
-                        If exp.Message.Contains("A timeout occured after") Then
+                        If exp.Message.Contains("A timeout occurred after") Then
                             json = String.Format("{0}'success' : '{1}', 'message' : '{2}'{3}", "{", "false", "(Azure) Connection to database failed", "}")
                         ElseIf exp.Message.Contains("Host") Then
                             json = String.Format("{0}'success' : '{1}', 'message' : '{2}'{3}", "{", "false", "(Azure) Unknown server name", "}")
@@ -870,12 +870,12 @@ Namespace Controllers
                     Return m
 
                 Catch exp As Exception
-                    'A timeout occured after
+                    'A timeout occurred after
                     'Host 'x' not found
                     'Command find failed: not authorized on
                     'Parameter name
 
-                    If exp.Message.Contains("A timeout occured after") Then
+                    If exp.Message.Contains("A timeout occurred after") Then
                         json = String.Format("{0}'success' : '{1}', 'message' : '{2}'{3}", "{", "false", "(Azure) Connection to database failed", "}")
                     ElseIf exp.Message.Contains("Host") Then
                         json = String.Format("{0}'success' : '{1}', 'message' : '{2}'{3}", "{", "false", "(Azure) Unknown server name", "}")
@@ -1053,12 +1053,12 @@ Namespace Controllers
                     End If
 
                 Catch exp As Exception
-                    'A timeout occured after
+                    'A timeout occurred after
                     'Host 'x' not found
                     'Command find failed: not authorized on
                     'Parameter name
 
-                    If exp.Message.Contains("A timeout occured after") Then
+                    If exp.Message.Contains("A timeout occurred after") Then
                         json = String.Format("{0}'success' : '{1}', 'message' : '{2}'{3}", "{", "false", "(Azure) Connection to database failed", "}")
                     ElseIf exp.Message.Contains("Host") Then
                         json = String.Format("{0}'success' : '{1}', 'message' : '{2}'{3}", "{", "false", "(Azure) Unknown server name", "}")
