@@ -3,15 +3,18 @@
 # (http://127.0.0.1:8080/).
 #   ./run.sh start [entries.json]
 #                     serves until stopped with Ctrl-C; the MongoDB stand-in loads the entries
-#                     (an Extended JSON array) into the collection that src/Web.config names
-#   ./run.sh test     starts everything, runs the tests in tests/, stops what it started
-#                     and exits with the tests' result
+#                     (an Extended JSON array) into the collection that src/Web.config names,
+#                     the Dropbox stand-in serves the files of dropbox/
+#   ./run.sh test     starts everything (the Dropbox stand-in on .run/dropbox), runs the tests
+#                     in tests/, stops what it started and exits with the tests' result
 set -e
 entries=${2:+$(realpath "$2")}
 cd "$(dirname "$0")"
 root=$PWD
 run=$root/.run
 mkdir -p "$run/temp"
+dropbox=$root/dropbox
+[ "$1" = test ] && dropbox=$run/dropbox
 dotnet build tests -nologo -v q
 dotnet build stubs -nologo -v q
 
@@ -20,7 +23,7 @@ stop() { kill "${pids[@]}" 2>/dev/null || true; wait "${pids[@]}" 2>/dev/null ||
 trap stop EXIT
 trap 'exit 130' INT TERM
 
-dotnet stubs/bin/Debug/net10.0/StandIns.dll src/Web.config $entries > "$run/stubs.log" 2>&1 &
+dotnet stubs/bin/Debug/net10.0/StandIns.dll src/Web.config "$dropbox" $entries > "$run/stubs.log" 2>&1 &
 pids+=($!)
 fastcgi-mono-server4 /applications=/:"$root/src" /socket=tcp:127.0.0.1:9000 > "$run/fastcgi.log" 2>&1 &
 pids+=($!)

@@ -1,7 +1,8 @@
 ''' <summary>
 ''' Starts the stand-ins for the outside servers of the back end on this machine: a MongoDB server
-''' on 127.0.0.1:27017. Arguments: the back end's Web.config, then optionally an Extended JSON
-''' array of entries to load into the collection that Web.config names.
+''' on 127.0.0.1:27017 and Dropbox's content server on 127.0.0.1:8090. Arguments: the back end's
+''' Web.config, the folder that the Dropbox stand-in serves, then optionally an Extended JSON array
+''' of entries to load into the collection that Web.config names.
 ''' </summary>
 Module Program
     Sub Main(args As String())
@@ -9,9 +10,14 @@ Module Program
         Dim setting = Function(key As String) config.Descendants("add").First(Function(x) x.@key = key).@value
 
         Dim mongo As New MongoStandIn
-        If args.Length > 1 Then mongo.Load(setting("Mongo.Database"), setting("Mongo.Collection"), File.ReadAllText(args(1)))
+        If args.Length > 2 Then mongo.Load(setting("Mongo.Database"), setting("Mongo.Collection"), File.ReadAllText(args(2)))
         mongo.Start(27017)
         Console.WriteLine("MongoDB stand-in on 127.0.0.1:27017")
+
+        Directory.CreateDirectory(args(1))
+        Dim dropbox As New DropboxStandIn(args(1), setting("Dropbox.Access.Token"))
+        dropbox.Start(8090)
+        Console.WriteLine("Dropbox stand-in on 127.0.0.1:8090, serving " & Path.GetFullPath(args(1)))
 
         Thread.Sleep(Timeout.Infinite)
     End Sub

@@ -27,6 +27,18 @@ Public Module App
         Return reply.Content.ReadAsStringAsync().Result
     End Function
 
+    ''' <summary>The rows of a reply that must be 200; {token} in the path stands for the token.</summary>
+    Public Function ReadRows(path As String) As JArray
+        Dim reply = GetReply(path.Replace("{token}", Token))
+        Assert.Equal(HttpStatusCode.OK, reply.StatusCode)
+        Return JArray.Parse(Body(reply))
+    End Function
+
+    ''' <summary>Time-in-range rows as "ID Target Min-Max Avg HbA1c", joined by " | ".</summary>
+    Public Function Summary(rows As JArray) As String
+        Return String.Join(" | ", rows.Select(Function(r) String.Format("{0} {1} {2}-{3} {4} {5}", r("ID"), r("Target"), r("MinValue"), r("MaxValue"), r("AvgValue"), r("HbA1c"))))
+    End Function
+
     Private Function FindRoot() As String
         Dim folder = AppDomain.CurrentDomain.BaseDirectory
         Do Until File.Exists(Path.Combine(folder, "src", "Web.config"))

@@ -22,16 +22,6 @@ Public Class MongoTests
         Return document
     End Function
 
-    Private Function ReadRows(path As String) As JArray
-        Dim reply = GetReply(path.Replace("{token}", Token))
-        Assert.Equal(HttpStatusCode.OK, reply.StatusCode)
-        Return JArray.Parse(Body(reply))
-    End Function
-
-    Private Function Summary(rows As JArray) As String
-        Return String.Join(" | ", rows.Select(Function(r) String.Format("{0} {1} {2}-{3} {4} {5}", r("ID"), r("Target"), r("MinValue"), r("MaxValue"), r("AvgValue"), r("HbA1c"))))
-    End Function
-
     <Fact>
     Public Sub ReadGivesTheWindowsEntriesOldestFirst()
         Reset(Entry(10, 120), Entry(40, 100), Entry(25, 110), Entry(4 * 60, 90), Entry(20, "HIGH"))

@@ -79,7 +79,7 @@ Public Class DropboxController
             End Try
             If createTable = True Then 'andiamo il download
                 Try
-                    Dim url = "https://content.dropboxapi.com/2/files/download"
+                    Dim url = If(ConfigurationManager.AppSettings("Dropbox.Content.Url"), "https://content.dropboxapi.com/2/files/download")
                     Dim req = TryCast(WebRequest.Create(url), HttpWebRequest)
                     req.Method = "POST"
                     req.UserAgent = "api-explorer-client"
@@ -91,7 +91,10 @@ Public Class DropboxController
                     ' errors arrive in the Catch below. Parse errors from
                     ' GetDataFromHttpWebResponse land there too, such as a bad date format or an
                     ' unknown time zone id, and they fall through to the generic 400 branch.
-                    Return GetDataFromHttpWebResponse(req.GetResponse(), timespan, sort)
+                    ' Closing the response frees its connection for the next download.
+                    Using response = req.GetResponse()
+                        Return GetDataFromHttpWebResponse(response, timespan, sort)
+                    End Using
                 Catch ex As Exception
                     ' Each branch matches the exact framework message text. Any other wording
                     ' reaches the generic "Unknown error" branch.
