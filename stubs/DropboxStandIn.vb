@@ -14,21 +14,7 @@ Public Class DropboxStandIn
         Me.AccessToken = accessToken
     End Sub
 
-    Public Sub Start(port As Integer)
-        Dim listener As New TcpListener(IPAddress.Loopback, port)
-        listener.Start()
-        Dim accept As New Thread(
-            Sub()
-                Do
-                    Dim client = listener.AcceptTcpClient()
-                    Dim worker As New Thread(Sub() Serve(client)) With {.IsBackground = True}
-                    worker.Start()
-                Loop
-            End Sub) With {.IsBackground = True}
-        accept.Start()
-    End Sub
-
-    Private Sub Serve(client As TcpClient)
+    Public Sub Serve(client As TcpClient)
         Using client
             Dim stream = client.GetStream()
             Dim reader As New StreamReader(stream, Encoding.ASCII)

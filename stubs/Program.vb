@@ -11,14 +11,29 @@ Module Program
 
         Dim mongo As New MongoStandIn
         If args.Length > 2 Then mongo.Load(setting("Mongo.Database"), setting("Mongo.Collection"), File.ReadAllText(args(2)))
-        mongo.Start(27017)
+        Listen(27017, AddressOf mongo.Serve)
         Console.WriteLine("MongoDB stand-in on 127.0.0.1:27017")
 
         Directory.CreateDirectory(args(1))
         Dim dropbox As New DropboxStandIn(args(1), setting("Dropbox.Access.Token"))
-        dropbox.Start(8090)
+        Listen(8090, AddressOf dropbox.Serve)
         Console.WriteLine("Dropbox stand-in on 127.0.0.1:8090, serving " & Path.GetFullPath(args(1)))
 
         Thread.Sleep(Timeout.Infinite)
+    End Sub
+
+    ''' <summary>Accepts connections on 127.0.0.1:port, each served on its own thread.</summary>
+    Public Sub Listen(port As Integer, serve As Action(Of TcpClient))
+        Dim listener As New TcpListener(IPAddress.Loopback, port)
+        listener.Start()
+        Dim accept As New Thread(
+            Sub()
+                Do
+                    Dim client = listener.AcceptTcpClient()
+                    Dim worker As New Thread(Sub() serve(client)) With {.IsBackground = True}
+                    worker.Start()
+                Loop
+            End Sub) With {.IsBackground = True}
+        accept.Start()
     End Sub
 End Module
