@@ -54,7 +54,6 @@ Public Class MongoStandIn
             Dim fullName = ReadCString(reader)
             reader.ReadInt64()
             Dim command = ReadDocument(reader)
-            If command.Contains("$query") Then command = command("$query").AsBsonDocument
             Dim answer = Execute(fullName.Substring(0, fullName.IndexOf("."c)), command)
             Return Message(requestId, OpReply,
                 Sub(w)
@@ -73,9 +72,8 @@ Public Class MongoStandIn
         Dim command As BsonDocument = Nothing
         Dim sequences As New BsonDocument
         Using reader As New BinaryReader(New MemoryStream(body))
-            Dim flags = reader.ReadInt32()
-            Dim ending = body.Length - If((flags And 1) = 1, 4, 0)
-            While reader.BaseStream.Position < ending
+            reader.ReadInt32()
+            While reader.BaseStream.Position < body.Length
                 If reader.ReadByte() = 0 Then
                     command = ReadDocument(reader)
                 Else
@@ -150,7 +148,6 @@ Public Class MongoStandIn
                         For Each delete In command("deletes").AsBsonArray
                             Dim filter = delete("q").AsBsonDocument
                             Dim matching = list.Where(Function(d) Matches(d, filter)).ToList()
-                            If delete.AsBsonDocument.GetValue("limit", 0).ToInt32() = 1 Then matching = matching.Take(1).ToList()
                             For Each document In matching
                                 list.Remove(document)
                             Next

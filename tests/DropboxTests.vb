@@ -23,12 +23,15 @@ Public Class DropboxTests
     End Sub
 
     <Fact>
-    Public Sub ReadAscendingGivesTheWindowsReadingsOldestFirst()
+    Public Sub ReadAscendingGivesTheWindowsReadingsOldestFirstWithArrows()
         WriteReadings()
         Dim rows = ReadRows("api/dropbox/read/3/asc/{token}")
         Assert.Equal({"1 100 100", "2 110 110", "3 110 110", "4 95 95", "5 124 123"},
                      rows.Select(Function(r) String.Format("{0} {1} {2}", r("ID"), r("Sgv"), r("Rawbg"))))
         Assert.Equal(Start.AddMinutes(-60), rows(0)("Tagdate").Value(Of DateTime)().ToUniversalTime())
+        ' Arrows: the slope against the newest reading at least 5 and at most 15 minutes older.
+        Assert.Equal({"NOT COMPUTABLE", "FortyFiveUp", "Flat", "SingleDown", "NOT COMPUTABLE"},
+                     rows.Select(Function(r) r("Direction").ToString()))
     End Sub
 
     <Fact>
@@ -36,13 +39,6 @@ Public Class DropboxTests
         WriteReadings()
         Assert.Equal({"5 124", "4 95", "3 110", "2 110", "1 100"},
                      ReadRows("api/dropbox/read/3/desc/{token}").Select(Function(r) String.Format("{0} {1}", r("ID"), r("Sgv"))))
-    End Sub
-
-    <Fact>
-    Public Sub ArrowsComeFromTheSlopeAgainstAReadingFiveToFifteenMinutesOlder()
-        WriteReadings()
-        Assert.Equal({"NOT COMPUTABLE", "FortyFiveUp", "Flat", "SingleDown", "NOT COMPUTABLE"},
-                     ReadRows("api/dropbox/read/3/asc/{token}").Select(Function(r) r("Direction").ToString()))
     End Sub
 
     <Fact>
