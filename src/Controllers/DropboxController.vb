@@ -44,12 +44,13 @@ Public Class DropboxController
         Dim createTable As Boolean = Nothing
         Dim _secretKey, secretTokenTime, secretToken As String : _secretKey = Nothing
         ' The caller must send the SHA-256 hex of the configured secret, not the secret itself.
-        ' That is 64 lowercase hex characters, compared case-sensitively.
+        ' That is 64 lowercase hex characters, compared case-sensitively. When Secret.Key is
+        ' absent, _secretKey stays Nothing and every request gets the Invalid Secret Key reply.
         If Not (IsNothing(SecretKey)) Then
             _secretKey = Sha256(SecretKey) : Else
             _secretKey = Nothing
         End If
-        If _secretKey = token Then
+        If _secretKey IsNot Nothing AndAlso _secretKey = token Then
             Try
                 ' Connection strings take precedence over AppSettings. A missing entry makes
                 ' ConnectionStrings(...) return Nothing, so .ConnectionString throws
