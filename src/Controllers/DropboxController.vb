@@ -97,9 +97,11 @@ Public Class DropboxController
                         Return GetDataFromHttpWebResponse(response, timespan, sort)
                     End Using
                 Catch ex As Exception
-                    ' Each branch matches the exact framework message text. Any other wording
-                    ' reaches the generic "Unknown error" branch.
-                    If ex.Message = "The remote server returned an error: (401) Unauthorized." Then
+                    ' Each branch matches the HTTP status of Dropbox's error reply, whatever the
+                    ' language of the framework's message. Any other error reaches the generic
+                    ' "Unknown error" branch.
+                    Dim status = If(TryCast(TryCast(ex, WebException)?.Response, HttpWebResponse)?.StatusCode, 0)
+                    If status = HttpStatusCode.Unauthorized Then
                         json = String.Format("{0}'success' : '{1}', 'message' : '{2}'{3}", "{", "false", "(Dropbox) Access Token invalidated", "}")
                         s = JObject.Parse(json)
                         Return New HttpResponseMessage() With {
@@ -108,7 +110,7 @@ Public Class DropboxController
                                 .Content = New JsonContent(s)
                             }
                     Else
-                        If ex.Message = "The remote server returned an error: (409) Conflict." Then
+                        If status = HttpStatusCode.Conflict Then
                             json = String.Format("{0}'success' : '{1}', 'message' : '{2}'{3}", "{", "false", "(Dropbox) Requested file not found", "}")
                             s = JObject.Parse(json)
                             Return New HttpResponseMessage() With {
@@ -117,7 +119,7 @@ Public Class DropboxController
                                 .Content = New JsonContent(s)
                             }
                         Else
-                            If ex.Message = "The remote server returned an error: (400) Bad Request." Then
+                            If status = HttpStatusCode.BadRequest Then
                                 json = String.Format("{0}'success' : '{1}', 'message' : '{2}'{3}", "{", "false", "(Dropbox) Bad request", "}")
                                 s = JObject.Parse(json)
                                 Return New HttpResponseMessage() With {
