@@ -2,8 +2,8 @@
 ''' Stand-in for a MongoDB server, for this machine where none can be installed. It speaks the
 ''' wire protocol that MongoDB.Driver 2.30 uses (the first handshake as OP_QUERY answered with
 ''' OP_REPLY, everything else as OP_MSG) and keeps the documents in memory, per database and
-''' collection. Commands: hello/isMaster, ping, buildInfo, find, count, insert, delete, drop,
-''' endSessions, killCursors. Filters: top-level fields (implicitly and-ed), $and, $gte, $exists.
+''' collection. Commands: hello/isMaster, find, count, insert, delete. Filters: top-level fields
+''' (implicitly and-ed), $and, $gte, $exists.
 ''' </summary>
 Public Class MongoStandIn
     Private Const OpReply As Integer = 1
@@ -122,12 +122,6 @@ Public Class MongoStandIn
                             {"maxWriteBatchSize", 100000}, {"localTime", DateTime.UtcNow},
                             {"logicalSessionTimeoutMinutes", 30}, {"connectionId", 1},
                             {"minWireVersion", 0}, {"maxWireVersion", 21}, {"readOnly", False}, {"ok", 1}}
-                    Case "ping", "endSessions"
-                        Return New BsonDocument("ok", 1)
-                    Case "buildInfo", "buildinfo"
-                        Return New BsonDocument From {{"version", "7.0.0"}, {"versionArray", New BsonArray From {7, 0, 0, 0}}, {"ok", 1}}
-                    Case "killCursors"
-                        Return New BsonDocument From {{"cursorsKilled", New BsonArray}, {"ok", 1}}
                     Case "find"
                         Dim found = Query(database, command, "filter")
                         Return New BsonDocument From {
@@ -154,9 +148,6 @@ Public Class MongoStandIn
                             removed += matching.Count
                         Next
                         Return New BsonDocument From {{"n", removed}, {"ok", 1}}
-                    Case "drop"
-                        Collections.Remove(database & "." & command(0).AsString)
-                        Return New BsonDocument("ok", 1)
                     Case Else
                         Throw New NotSupportedException(String.Format("no such command: '{0}'", name))
                 End Select
@@ -171,7 +162,7 @@ Public Class MongoStandIn
         Return Collections(fullName)
     End Function
 
-    ''' <summary>The documents that pass the command's filter, sorted, skipped and limited.</summary>
+    ''' <summary>The documents that pass the command's filter, sorted.</summary>
     Private Function Query(database As String, command As BsonDocument, filterName As String) As List(Of BsonDocument)
         Dim filter = command.GetValue(filterName, New BsonDocument).AsBsonDocument
         Dim found = Documents(database & "." & command(0).AsString).Where(Function(d) Matches(d, filter)).ToList()
@@ -186,10 +177,7 @@ Public Class MongoStandIn
                     Return 0
                 End Function)
         End If
-        Dim result As IEnumerable(Of BsonDocument) = found.Skip(command.GetValue("skip", 0).ToInt32())
-        Dim limit = Math.Abs(command.GetValue("limit", 0).ToInt32())
-        If limit > 0 Then result = result.Take(limit)
-        Return result.ToList()
+        Return found
     End Function
 
     Private Function Matches(document As BsonDocument, filter As BsonDocument) As Boolean
