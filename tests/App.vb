@@ -1,3 +1,6 @@
+' One test changes src/Web.config, which restarts the back end, so the tests run one at a time.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 ''' <summary>
 ''' Reaches the running back end over HTTP, as its clients do, with the token made from the
 ''' Secret.Key of src/Web.config.

@@ -28,6 +28,39 @@ Public Class HostTests
     End Sub
 
     <Fact>
+    Public Sub WithoutSecretKeyARequestWithNoTokenIsRefused()
+        Dim config = Path.Combine(Root, "src", "Web.config")
+        Dim original = File.ReadAllText(config)
+        Dim probe = "api/mongo/read/3/asc/" & Token
+        Try
+            ' Mono restarts the application when Web.config changes; the probe tells when it has.
+            File.WriteAllText(config, original.Replace("""Secret.Key""", """No.Secret.Key"""))
+            WaitUntilRefused(probe, True)
+            Dim reply = GetReply("api/dropbox/read?timespan=3&sort=asc&token=")
+            Assert.Equal("{""success"":""false"",""message"":""Invalid Secret Key""}", Body(reply))
+        Finally
+            File.WriteAllText(config, original)
+            WaitUntilRefused(probe, False)
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Asks until the probe does or doesn't get the Invalid Secret Key reply. Mono never answers a
+    ''' request that comes while the application unloads, so each try waits 5 s at most.
+    ''' </summary>
+    Private Sub WaitUntilRefused(probe As String, refused As Boolean)
+        Dim client As New HttpClient With {.BaseAddress = App.Client.BaseAddress, .Timeout = TimeSpan.FromSeconds(5)}
+        For i = 1 To 60
+            Try
+                If Body(client.GetAsync(probe).Result).Contains("Invalid Secret Key") = refused Then Return
+            Catch ex As AggregateException
+            End Try
+            Threading.Thread.Sleep(500)
+        Next
+        Throw New TimeoutException()
+    End Sub
+
+    <Fact>
     Public Sub RepliesAreJsonWhenXmlIsAsked()
         Dim request As New HttpRequestMessage(HttpMethod.Get, "api/mongo/unix/0")
         request.Headers.Accept.ParseAdd("application/xml")
