@@ -39,10 +39,10 @@ Public Class DropboxController
     '/api/dropbox/read?timespan={timespan}&sort={sort}&token={token} 
     <HttpGet>
     Public Function Read(timespan As Integer, sort As String, token As String)
-        Dim j, s As JToken : s = Nothing
-        Dim c, ct, json As String : json = Nothing : c = Nothing : ct = Nothing
-        Dim createTable As Boolean = Nothing
-        Dim _secretKey, secretTokenTime, secretToken As String : _secretKey = Nothing
+        Dim s As JToken : s = Nothing
+        Dim accessToken, filePath, json As String : json = Nothing : accessToken = Nothing : filePath = Nothing
+        Dim accessTokenValid As Boolean = Nothing
+        Dim _secretKey As String : _secretKey = Nothing
         ' The caller must send the SHA-256 hex of the configured secret, not the secret itself.
         ' That is 64 lowercase hex characters, compared case-sensitively. When Secret.Key is
         ' absent, _secretKey stays Nothing and every request gets the Invalid Secret Key reply.
@@ -57,17 +57,17 @@ Public Class DropboxController
                 ' NullReferenceException, and that exception selects the AppSettings fallback.
                 Try
                     'controllare connessione
-                    c = ConfigurationManager.ConnectionStrings("Dropbox.Access.Token").ConnectionString
-                    ct = ConfigurationManager.ConnectionStrings("Dropbox.File.Path").ConnectionString
-                    createTable = If(c.Length = 64, True, False)
+                    accessToken = ConfigurationManager.ConnectionStrings("Dropbox.Access.Token").ConnectionString
+                    filePath = ConfigurationManager.ConnectionStrings("Dropbox.File.Path").ConnectionString
+                    accessTokenValid = accessToken.Length = 64
                 Catch ex As NullReferenceException
                     'connessione non trovata, fallback su local file
-                    c = DropboxAccessTokenLocal
-                    ct = DropboxFilePathLocal
-                    ' If the AppSettings token is also missing, c.Length throws inside this Catch.
-                    ' The outer Catch then turns it into the 401 "Missing connection parameter"
-                    ' response.
-                    createTable = If(c.Length = 64, True, False)
+                    accessToken = DropboxAccessTokenLocal
+                    filePath = DropboxFilePathLocal
+                    ' If the AppSettings token is also missing, accessToken.Length throws inside this
+                    ' Catch. The outer Catch then turns it into the 401 "Missing connection
+                    ' parameter" response.
+                    accessTokenValid = accessToken.Length = 64
                 End Try
             Catch ex As Exception
                 json = String.Format("{0}'success' : '{1}', 'message' : '{2}'{3}", "{", "false", "(Dropbox) Missing connection parameter", "}")
@@ -78,16 +78,16 @@ Public Class DropboxController
                     .Content = New JsonContent(s)
                 }
             End Try
-            If createTable = True Then 'andiamo il download
+            If accessTokenValid = True Then 'andiamo il download
                 Try
                     Dim url = If(ConfigurationManager.AppSettings("Dropbox.Content.Url"), "https://content.dropboxapi.com/2/files/download")
                     Dim req = TryCast(WebRequest.Create(url), HttpWebRequest)
                     req.Method = "POST"
                     req.UserAgent = "api-explorer-client"
-                    req.Headers.Add("Authorization", String.Format("Bearer {0}", c))
+                    req.Headers.Add("Authorization", String.Format("Bearer {0}", accessToken))
                     ' The doubled braces are String.Format escapes. The header value is the JSON
-                    ' {"path":"<ct>"}.
-                    req.Headers.Add("Dropbox-API-Arg", String.Format("{{""path"":""{0}""}}", ct))
+                    ' {"path":"<filePath>"}.
+                    req.Headers.Add("Dropbox-API-Arg", String.Format("{{""path"":""{0}""}}", filePath))
                     ' GetResponse throws WebException for any non-success status, so Dropbox
                     ' errors arrive in the Catch below. Parse errors from
                     ' GetDataFromHttpWebResponse land there too, such as a bad date format or an
