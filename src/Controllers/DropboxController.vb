@@ -327,12 +327,12 @@ Public Class DropboxController
         Dim avgValue As Double = 0
         Dim hba1c As Double = 0
 
-        'ultime 24h
-        Dim query24 As List(Of GlimpTagForNightScoutModel) = (From t In list Where (t.Tagdate >= CDate(String.Format("#{0}#", dateTo)) And t.Sgv > 0) Order By t.Tagdate Descending Select t).ToList
+        'ultime 48h
+        Dim query48 As List(Of GlimpTagForNightScoutModel) = (From t In list Where (t.Tagdate >= CDate(String.Format("#{0}#", dateTo)) And t.Sgv > 0) Order By t.Tagdate Descending Select t).ToList
         ' The Count > 0 guard prevents Min, Max and Average from throwing on an empty list, and
         ' prevents dividing by a zero countAll.
-        If query24.Count > 0 Then
-            For Each glimpse In query24
+        If query48.Count > 0 Then
+            For Each glimpse In query48
                 ' Readings equal to NormMin or NormMax count as in target. Only strictly greater
                 ' or strictly smaller values fall outside.
                 If glimpse.Sgv > NormMax Then
@@ -346,9 +346,9 @@ Public Class DropboxController
                 End If
                 countAll += 1
             Next
-            minValue = query24.Min(Function(x) x.Sgv)
-            maxValue = query24.Max(Function(x) x.Sgv)
-            avgValue = Math.Floor(query24.Average(Function(x) x.Sgv))
+            minValue = query48.Min(Function(x) x.Sgv)
+            maxValue = query48.Max(Function(x) x.Sgv)
+            avgValue = Math.Floor(query48.Average(Function(x) x.Sgv))
             ' Estimated HbA1c from the mean glucose in mg/dL, using the floored mean. For example,
             ' a mean of 154 gives (154 + 46.7) / 28.7 = 6.99, which rounds to 7.0.
             hba1c = Math.Round((avgValue + 46.7) / 28.7, 1) 'https://www.nature.com/articles/labinvest20158
@@ -398,10 +398,10 @@ Public Class DropboxController
         avgValue = 0
         hba1c = 0
 
-        'prime 24 ore
-        Dim query24prima As List(Of GlimpTagForNightScoutModel) = (From t In list Where (t.Tagdate >= CDate(String.Format("#{0}#", dateTo.AddHours(24))) And t.Sgv > 0) Order By t.Tagdate Descending Select t).ToList
-        If query24prima.Count > 0 Then
-            For Each glimpse In query24prima
+        'ultime 24h
+        Dim query24 As List(Of GlimpTagForNightScoutModel) = (From t In list Where (t.Tagdate >= CDate(String.Format("#{0}#", dateTo.AddHours(24))) And t.Sgv > 0) Order By t.Tagdate Descending Select t).ToList
+        If query24.Count > 0 Then
+            For Each glimpse In query24
                 If glimpse.Sgv > NormMax Then
                     countAbove += 1
                 Else
@@ -413,9 +413,9 @@ Public Class DropboxController
                 End If
                 countAll += 1
             Next
-            minValue = query24prima.Min(Function(x) x.Sgv)
-            maxValue = query24prima.Max(Function(x) x.Sgv)
-            avgValue = Math.Floor(query24prima.Average(Function(x) x.Sgv))
+            minValue = query24.Min(Function(x) x.Sgv)
+            maxValue = query24.Max(Function(x) x.Sgv)
+            avgValue = Math.Floor(query24.Average(Function(x) x.Sgv))
             hba1c = Math.Round((avgValue + 46.7) / 28.7, 1)
             Dim targ1 As New TargetModel
             Dim tempvalue1 = Math.Round(countAbove / countAll, 2) * 100
@@ -458,10 +458,10 @@ Public Class DropboxController
         avgValue = 0
         hba1c = 0
 
-        'terza giornata
-        Dim query12prima As List(Of GlimpTagForNightScoutModel) = (From t In list Where (t.Tagdate >= CDate(String.Format("#{0}#", dateTo.AddHours(36))) And t.Sgv > 0) Order By t.Tagdate Descending Select t).ToList
-        If query12prima.Count > 0 Then
-            For Each glimpse In query12prima
+        'ultime 12h
+        Dim query12 As List(Of GlimpTagForNightScoutModel) = (From t In list Where (t.Tagdate >= CDate(String.Format("#{0}#", dateTo.AddHours(36))) And t.Sgv > 0) Order By t.Tagdate Descending Select t).ToList
+        If query12.Count > 0 Then
+            For Each glimpse In query12
                 If glimpse.Sgv > NormMax Then
                     countAbove += 1
                 Else
@@ -473,9 +473,9 @@ Public Class DropboxController
                 End If
                 countAll += 1
             Next
-            minValue = query12prima.Min(Function(x) x.Sgv)
-            maxValue = query12prima.Max(Function(x) x.Sgv)
-            avgValue = Math.Floor(query12prima.Average(Function(x) x.Sgv))
+            minValue = query12.Min(Function(x) x.Sgv)
+            maxValue = query12.Max(Function(x) x.Sgv)
+            avgValue = Math.Floor(query12.Average(Function(x) x.Sgv))
             hba1c = Math.Round((avgValue + 46.7) / 28.7, 1)
             Dim targ1 As New TargetModel
             Dim tempvalue1 = Math.Round(countAbove / countAll, 2) * 100
@@ -518,10 +518,10 @@ Public Class DropboxController
         avgValue = 0
         hba1c = 0
 
-        'quarta giornata
-        Dim query6prima As List(Of GlimpTagForNightScoutModel) = (From t In list Where (t.Tagdate >= CDate(String.Format("#{0}#", dateTo.AddHours(42))) And t.Sgv > 0) Order By t.Tagdate Descending Select t).ToList
-        If query6prima.Count > 0 Then
-            For Each glimpse In query6prima
+        'ultime 6h
+        Dim query6 As List(Of GlimpTagForNightScoutModel) = (From t In list Where (t.Tagdate >= CDate(String.Format("#{0}#", dateTo.AddHours(42))) And t.Sgv > 0) Order By t.Tagdate Descending Select t).ToList
+        If query6.Count > 0 Then
+            For Each glimpse In query6
                 If glimpse.Sgv > NormMax Then
                     countAbove += 1
                 Else
@@ -533,9 +533,9 @@ Public Class DropboxController
                 End If
                 countAll += 1
             Next
-            minValue = query6prima.Min(Function(x) x.Sgv)
-            maxValue = query6prima.Max(Function(x) x.Sgv)
-            avgValue = Math.Floor(query6prima.Average(Function(x) x.Sgv))
+            minValue = query6.Min(Function(x) x.Sgv)
+            maxValue = query6.Max(Function(x) x.Sgv)
+            avgValue = Math.Floor(query6.Average(Function(x) x.Sgv))
             hba1c = Math.Round((avgValue + 46.7) / 28.7, 1)
             Dim targ1 As New TargetModel
             Dim tempvalue1 = Math.Round(countAbove / countAll, 2) * 100
@@ -578,10 +578,10 @@ Public Class DropboxController
         avgValue = 0
         hba1c = 0
 
-        'quinta giornata
-        Dim query3prima As List(Of GlimpTagForNightScoutModel) = (From t In list Where (t.Tagdate >= CDate(String.Format("#{0}#", dateTo.AddHours(45))) And t.Sgv > 0) Order By t.Tagdate Descending Select t).ToList
-        If query3prima.Count > 0 Then
-            For Each glimpse In query3prima
+        'ultime 3h
+        Dim query3 As List(Of GlimpTagForNightScoutModel) = (From t In list Where (t.Tagdate >= CDate(String.Format("#{0}#", dateTo.AddHours(45))) And t.Sgv > 0) Order By t.Tagdate Descending Select t).ToList
+        If query3.Count > 0 Then
+            For Each glimpse In query3
                 If glimpse.Sgv > NormMax Then
                     countAbove += 1
                 Else
@@ -593,9 +593,9 @@ Public Class DropboxController
                 End If
                 countAll += 1
             Next
-            minValue = query3prima.Min(Function(x) x.Sgv)
-            maxValue = query3prima.Max(Function(x) x.Sgv)
-            avgValue = Math.Floor(query3prima.Average(Function(x) x.Sgv))
+            minValue = query3.Min(Function(x) x.Sgv)
+            maxValue = query3.Max(Function(x) x.Sgv)
+            avgValue = Math.Floor(query3.Average(Function(x) x.Sgv))
             hba1c = Math.Round((avgValue + 46.7) / 28.7, 1)
             Dim targ1 As New TargetModel
             Dim tempvalue1 = Math.Round(countAbove / countAll, 2) * 100
@@ -650,9 +650,9 @@ Public Class DropboxController
         Dim hba1c As Double = 0
 
         'oggi in giu'
-        Dim query0A24 As List(Of GlimpTagForNightScoutModel) = (From t In list Where (t.Tagdate >= CDate(String.Format("#{0}#", dateTo)) And t.Sgv > 0) Order By t.Tagdate Descending Select t).ToList
-        If query0A24.Count > 0 Then
-            For Each glimpse In query0A24
+        Dim query As List(Of GlimpTagForNightScoutModel) = (From t In list Where (t.Tagdate >= CDate(String.Format("#{0}#", dateTo)) And t.Sgv > 0) Order By t.Tagdate Descending Select t).ToList
+        If query.Count > 0 Then
+            For Each glimpse In query
                 If glimpse.Sgv > NormMax Then
                     countAbove += 1
                 Else
@@ -664,9 +664,9 @@ Public Class DropboxController
                 End If
                 countAll += 1
             Next
-            minValue = query0A24.Min(Function(x) x.Sgv)
-            maxValue = query0A24.Max(Function(x) x.Sgv)
-            avgValue = Math.Floor(query0A24.Average(Function(x) x.Sgv))
+            minValue = query.Min(Function(x) x.Sgv)
+            maxValue = query.Max(Function(x) x.Sgv)
+            avgValue = Math.Floor(query.Average(Function(x) x.Sgv))
             hba1c = Math.Round((avgValue + 46.7) / 28.7, 1) 'https://www.nature.com/articles/labinvest20158
             Dim targ1 As New TargetModel
             Dim tempvalue1 = Math.Round(countAbove / countAll, 2) * 100
