@@ -342,15 +342,15 @@ Namespace Controllers
                     'define collection
                     Dim collection = db.GetCollection(Of BsonDocument)(MongoCollection)
 
-                    ' dat24 holds the 48-hour cutoff. Each window calls Now() separately, so the
-                    ' five windows are anchored at slightly different instants.
-                    Dim dat24 As Long = (Now().AddHours(-48).ToUniversalTime() - New DateTime(1970, 1, 1)).TotalMilliseconds()
+                    ' Each window calls Now() separately, so the five windows are anchored at
+                    ' slightly different instants.
+                    Dim dat48 As Long = (Now().AddHours(-48).ToUniversalTime() - New DateTime(1970, 1, 1)).TotalMilliseconds()
                     'chack sgv because data , direction are required
                     'data military date timezone +0
                     Dim filter = Builders(Of BsonDocument).Filter
                     ' The windows are nested, so every reading from the last 3 hours is also
                     ' counted in all the longer windows.
-                    Dim filter48 = filter.Gte(Function(x) x("date"), dat24) And filter.Gte(Function(x) x("sgv"), 0)
+                    Dim filter48 = filter.Gte(Function(x) x("date"), dat48) And filter.Gte(Function(x) x("sgv"), 0)
 
                     Dim documents = collection.Find(filter48).ToList()
 
@@ -358,8 +358,8 @@ Namespace Controllers
 
                     '-----------------  24h
 
-                    Dim dat24h As Long = (Now().AddHours(-24).ToUniversalTime() - New DateTime(1970, 1, 1)).TotalMilliseconds()
-                    Dim filter24 = filter.Gte(Function(x) x("date"), dat24h) And filter.Gte(Function(x) x("sgv"), 0)
+                    Dim dat24 As Long = (Now().AddHours(-24).ToUniversalTime() - New DateTime(1970, 1, 1)).TotalMilliseconds()
+                    Dim filter24 = filter.Gte(Function(x) x("date"), dat24) And filter.Gte(Function(x) x("sgv"), 0)
 
                     Dim documents24 = collection.Find(filter24).ToList()
 
