@@ -704,12 +704,12 @@ Public Class DropboxController
     End Function
 
     ''' <summary>
-    ''' timespan is milliseconds since the Unix epoch. The result is in the server's local zone and
+    ''' milliseconds counts from the Unix epoch. The result is in the server's local zone and
     ''' converted implicitly to String.
     ''' </summary>
-    Private Function UnixToLocal(ByVal timespan As Long) As String
+    Private Function UnixToLocal(ByVal milliseconds As Long) As String
         Dim dtDateTime As New DateTime(1970, 1, 1, 0, 0, 0, 0, DateTimeKind.Utc)
-        dtDateTime = dtDateTime.AddSeconds(timespan / 1000).ToLocalTime()
+        dtDateTime = dtDateTime.AddSeconds(milliseconds / 1000).ToLocalTime()
         Return dtDateTime
     End Function
 
